@@ -107,7 +107,7 @@ Public Class Service
             For Each sTarea As String In oProcess
                 Me.RefreshBegins()
                 Me.ReadStatus()
-                If sTarea = "PostInstall" And ExcecutePostInstall = "FALSE" And BeginsPostInstall = "TRUE" And Not Me.ExistProcess("WMIC") And Not Me.ExistProcess("PostIntall") Then
+                If sTarea = "PostInstall" And ExcecutePostInstall = "FALSE" And BeginsPostInstall = "TRUE" And Not Me.ExistProcess("WMIC") And Not Me.ExistProcess("PostInstall") Then
                     WriteLog("Inicio PostInstall")
                     Me.BeginPostInstall()
                     WriteLog("Fin PostInstall")
