@@ -1,6 +1,7 @@
 /* Stand-in, for running under Mono on Linux, of the four Windows calls that processUser makes
  * (kernel32, wtsapi32 and advapi32 are not to be had here). Built into libkernel32.so,
- * libwtsapi32.so and libadvapi32.so, which Mono loads from LD_LIBRARY_PATH. The session is
+ * libwtsapi32.so and libadvapi32.so, which Mono loads from LD_LIBRARY_PATH; Mono maps kernel32.dll
+ * to its own symbols, so libkernel32.so is also put in LD_PRELOAD. The session is
  * this process's session; the program is started as this process's user, with its
  * environment and working folder. */
 #include <pthread.h>

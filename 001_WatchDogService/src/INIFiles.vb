@@ -46,14 +46,14 @@ Public Class INIFiles
                 lines.AddRange(File.ReadAllLines(_FileName))
             End If
             Dim index As Integer = Me.FindKey(lines, section, key)
+            Dim last As Integer = Me.FindSection(lines, section)
             If index >= 0 Then
                 lines(index) = key & "=" & value
-            ElseIf Me.FindSection(lines, section) < 0 Then
+            ElseIf last < 0 Then
                 lines.Add("[" & section & "]")
                 lines.Add(key & "=" & value)
             Else
                 ' The key goes after the last line of the section that is not blank.
-                Dim last As Integer = Me.FindSection(lines, section)
                 For i As Integer = last + 1 To lines.Count - 1
                     If Me.IsSection(lines(i)) Then Exit For
                     If lines(i).Trim() <> "" Then last = i
