@@ -15,6 +15,8 @@ Public Class Service
     Private BeginsSonda As String = "TRUE"
     Private StopService As String = "FALSE"
     Private oTimer As System.Timers.Timer = Nothing
+    ' 1 while a tick runs its loop, which takes longer than the timer's interval: later ticks skip it.
+    Private Ticking As Integer = 0
 
     'UserService reemplaza a Dispose para limpiar la lista de componentes.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -97,6 +99,7 @@ Public Class Service
         oProcess = Me.getListProcess()
 
         StopService = VARS.PostInstall.GetString("BEGINS", "STOPSERVICE", "FALSE")
+        If Interlocked.Exchange(Ticking, 1) = 1 Then Exit Sub
         Try
 
             System.Threading.Thread.Sleep(10000)
@@ -128,6 +131,8 @@ Public Class Service
             Next
         Catch ex As Exception
             Me.WriteLog("Error For: " & ex.ToString)
+        Finally
+            Ticking = 0
         End Try
 
     End Sub
@@ -216,7 +221,7 @@ Public Class Service
         Try
             Dim oProcess As New processUser
             oProcess.StartProcessOnActiveSession("c:\sonda\bin\AutoRunMe.cmd")
-            VARS.PostInstall.WriteString("BEGINS", "EXECUTEKILLALOT", "TRUE")
+            VARS.PostInstall.WriteString("BEGINS", "EXECUTEPOSTINSTALL", "TRUE")
             Me.WriteLog("PostInstall: Execute")
         Catch ex As Exception
             Me.WriteLog("PostInstall: Error " & ex.ToString)
@@ -369,6 +374,7 @@ Public Class Service
         Try
             System.IO.File.WriteAllText("c:\sonda\bin\AutoRunMe.cmd", cmd.ToString())
         Catch ex As Exception
+            Me.WriteLog("CreateRunMe Excepcion: " & ex.ToString)
         End Try
     End Sub
 

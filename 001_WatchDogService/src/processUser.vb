@@ -21,6 +21,7 @@ Public Class processUser
         Public dwX As Integer
         Public dwY As Integer
         Public dwXSize As Integer
+        Public dwYSize As Integer
         Public dwXCountChars As Integer
         Public dwYCountChars As Integer
         Public dwFillAttribute As Integer
@@ -41,7 +42,7 @@ Public Class processUser
     End Structure
  
  
-    <DllImport("advapi32.dll", EntryPoint:="CreateProcessAsUser", CharSet:=CharSet.Unicode, CallingConvention:=CallingConvention.StdCall)> _
+    <DllImport("advapi32.dll", EntryPoint:="CreateProcessAsUser", CharSet:=CharSet.Unicode, SetLastError:=True, CallingConvention:=CallingConvention.StdCall)> _
     Private Shared Function CreateProcessAsUser(ByVal hToken As IntPtr, ByVal lpApplicationName As String, ByVal lpCommandLine As String, ByRef lpProcessAttributes As SECURITY_ATTRIBUTES, ByRef lpThreadAttributes As SECURITY_ATTRIBUTES, ByVal bInheritHandle As Boolean, ByVal dwCreationFlags As Integer, ByVal lpEnvrionment As IntPtr, ByVal lpCurrentDirectory As String, ByRef lpStartupInfo As STARTUPINFO, ByRef lpProcessInformation As PROCESS_INFORMATION) As Boolean
     End Function
 
@@ -73,18 +74,23 @@ Public Class processUser
         Dim b As Boolean = False
         Dim hToken As IntPtr = IntPtr.Zero
 
+        SI.cb = Marshal.SizeOf(SI)
         ' WTSQueryUserToken needs the SE_TCB_NAME privilege, normally held by LocalSystem. If it
-        ' fails, nothing is started and ProcessId and SessionId keep their earlier values.
+        ' fails, nothing is started and ProcessId and SessionId keep their earlier values. They keep
+        ' them too when CreateProcessAsUser fails, and then its error is thrown.
         If WTSQueryUserToken(sessionId, hToken) Then
             ' With no command line, fileName must be a full path with extension, since no search
             ' path is used. The new process gets the service's environment and current directory.
             b = CreateProcessAsUser(hToken, fileName, Nothing, SA, SA, False, 0&, IntPtr.Zero, Nothing, SI, PI)
-            _ProcessId = PI.dwProcessID
-            _SessionId = sessionId
+            If b Then
+                _ProcessId = PI.dwProcessID
+                _SessionId = sessionId
+            End If
             ' Closing these handles leaves the process running, and only its id is kept.
             CloseHandle(hToken)
             CloseHandle(PI.hProcess)
             CloseHandle(PI.hThread)
+            If Not b Then Throw New System.ComponentModel.Win32Exception()
         End If
     End Sub
 
@@ -98,6 +104,7 @@ Public Class processUser
         Dim b As Boolean = False
         Dim hToken As IntPtr = IntPtr.Zero
 
+        SI.cb = Marshal.SizeOf(SI)
         SessionId = WTSGetActiveConsoleSessionId()
 
         ' WTSGetActiveConsoleSessionId returns 0xFFFFFFFF when no session is attached to the
@@ -105,11 +112,14 @@ Public Class processUser
         If Not SessionId = -1 Then
             If WTSQueryUserToken(SessionId, hToken) Then
                 b = CreateProcessAsUser(hToken, fileName, Nothing, SA, SA, False, 0&, IntPtr.Zero, Nothing, SI, PI)
-                _ProcessId = PI.dwProcessID
-                _SessionId = SessionId
+                If b Then
+                    _ProcessId = PI.dwProcessID
+                    _SessionId = SessionId
+                End If
                 CloseHandle(hToken)
                 CloseHandle(PI.hProcess)
                 CloseHandle(PI.hThread)
+                If Not b Then Throw New System.ComponentModel.Win32Exception()
             End If
         Else
         End If

@@ -13,6 +13,7 @@ Public Class ServiceTests
     Private ReadOnly Home As String = Environment.CurrentDirectory
     Private ReadOnly Before As New List(Of Integer)
     Private ReadOnly Ini As New INIFiles(Begins)
+    Private ReadOnly Standin As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "bin", "standin")
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -47,6 +48,14 @@ Public Class ServiceTests
         Return "c:\sonda\LogService\" & DateTime.Now.ToString("yyyyMMdd") & ".txt"
     End Function
 
+    Private Function StartedNames() As List(Of String)
+        Dim names As New List(Of String)
+        For Each p As Process In Me.Started()
+            names.Add(p.ProcessName)
+        Next
+        Return names
+    End Function
+
     Private Sub WriteBegins(ByVal postInstall As String, ByVal stopService As String)
         File.WriteAllLines(Begins, {"[BEGINS]", "BEGINPOSTINSTALL=" & postInstall, "EXECUTEPOSTINSTALL=FALSE", "EXECUTEKILLALOT=TRUE", "EXECUTESONDA=TRUE", "STOPSERVICE=" & stopService})
     End Sub
@@ -68,32 +77,33 @@ Public Class ServiceTests
     <Fact>
     Public Sub TickOnAFreshFolderTakesThePostInstallBranch()
         Dim service As New Service
+        ' The stand-in of CreateProcessAsUser runs no batch file, so a program takes the script's place.
+        File.Copy(Standin, "c:\sonda\bin\AutoRunMe.cmd", True)
 
         Me.CallPrivate(service, "oTimer_Elapsed")
 
         Assert.Equal("TRUE", Ini.GetString("BEGINS", "BEGINPOSTINSTALL", ""))
-        Assert.Equal("TRUE", Ini.GetString("BEGINS", "EXECUTEKILLALOT", ""))
+        Assert.Equal("TRUE", Ini.GetString("BEGINS", "EXECUTEPOSTINSTALL", ""))
         Assert.Contains("PostInstall: Execute", File.ReadAllText(Me.LogName()))
-        Assert.Empty(Me.Started())
+        Assert.Equal({"c:\sonda\bin\AutoRunMe.cmd"}, Me.StartedNames())
     End Sub
 
     <Fact>
-    Public Sub TickAfterAnUpdateStartsSondaAndKillALot()
-        Dim standin As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "bin", "standin")
-        File.Copy(standin, "c:\sonda\bin\Sonda.exe")
-        File.Copy(standin, "c:\sonda\bin\KillALot.exe")
+    Public Sub OverlappingTicksAfterAnUpdateStartSondaAndKillALotOnce()
+        File.Copy(Standin, "c:\sonda\bin\Sonda.exe")
+        File.Copy(Standin, "c:\sonda\bin\KillALot.exe")
         File.WriteAllText("c:\sonda\update.flg", "")
         Me.WriteBegins("TRUE", "FALSE")
         Dim service As New Service
 
+        Dim overlapping As New Threading.Thread(Sub() Me.CallPrivate(service, "oTimer_Elapsed"))
+        overlapping.Start()
         Me.CallPrivate(service, "oTimer_Elapsed")
+        overlapping.Join()
 
-        Dim names As New List(Of String)
-        For Each p As Process In Me.Started()
-            names.Add(p.ProcessName)
-        Next
-        Assert.Contains("c:\sonda\bin\Sonda", names)
-        Assert.Contains("c:\sonda\bin\KillALot", names)
+        Dim names As List(Of String) = Me.StartedNames()
+        names.Sort()
+        Assert.Equal({"c:\sonda\bin\KillALot", "c:\sonda\bin\Sonda"}, names)
         Assert.Equal("FALSE", Ini.GetString("BEGINS", "BEGINPOSTINSTALL", ""))
         Assert.Equal("TRUE", Ini.GetString("BEGINS", "EXECUTESONDA", ""))
         Assert.Equal("TRUE", Ini.GetString("BEGINS", "EXECUTEKILLALOT", ""))
@@ -122,6 +132,15 @@ Public Class ServiceTests
             Assert.Equal("FALSE", Ini.GetString("BEGINS", key, ""))
         Next
         Assert.Equal("TRUE", Ini.GetString("BEGINS", "BEGINSONDA", ""))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedStartThrowsAndKeepsTheLastSession()
+        Dim user As New processUser
+
+        Assert.ThrowsAny(Of Exception)(Sub() user.StartProcessOnSession(1, "c:\sonda\bin\Sonda.exe"))
+        Assert.ThrowsAny(Of Exception)(Sub() user.StartProcessOnActiveSession("c:\sonda\bin\Sonda.exe"))
+        Assert.Equal(0, user.SessionId)
     End Sub
 
 End Class
