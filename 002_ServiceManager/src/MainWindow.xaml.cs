@@ -46,7 +46,7 @@ namespace ServiceManager
                 {
                     // InstallHelper throws when installation fails. The service list is checked
                     // again so success is only reported once the service is really registered.
-                    ManagedInstallerClass.InstallHelper(new string[] { "WatchdogService.exe" });
+                    ManagedInstallerClass.InstallHelper(new string[] { System.IO.Path.Combine(System.IO.Path.GetDirectoryName(GetAppExePath()), "WatchdogService.exe") });
                     if(IsDeviceServerServiceExist(cServiceName))
                     {
                         MessageBox.Show("Install Watch Dog Service successful");
@@ -104,7 +104,7 @@ namespace ServiceManager
                     // The service is asked to stop before it is removed. Stop only sends the
                     // request and does not wait, so the next refresh may still show it stopping.
                     StopService();
-                    ManagedInstallerClass.InstallHelper(new string[] { "/u", "WatchdogService.exe" });
+                    ManagedInstallerClass.InstallHelper(new string[] { "/u", System.IO.Path.Combine(System.IO.Path.GetDirectoryName(GetAppExePath()), "WatchdogService.exe") });
                     if (!IsDeviceServerServiceExist(cServiceName))
                     {
                         MessageBox.Show("Uninstall Watch Dog Service successful");
@@ -124,7 +124,14 @@ namespace ServiceManager
             {
                 if (serviceController1.Status == ServiceControllerStatus.Stopped)
                 {
-                    serviceController1.Start();
+                    try
+                    {
+                        serviceController1.Start();
+                    }
+                    catch (InvalidOperationException)
+                    {
+                        MessageBox.Show("Start Watch Dog Service Failed");
+                    }
                 }
             }
 
@@ -134,7 +141,14 @@ namespace ServiceManager
         private void btnStop_Click(object sender, RoutedEventArgs e)
         {
             // StopService refreshes the buttons itself, so no extra refresh is done here.
-            StopService();
+            try
+            {
+                StopService();
+            }
+            catch (InvalidOperationException)
+            {
+                MessageBox.Show("Stop Watch Dog Service Failed");
+            }
 
         }
         private void StopService()
