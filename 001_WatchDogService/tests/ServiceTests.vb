@@ -23,10 +23,12 @@ Public Class ServiceTests
         Next
     End Sub
 
-    ' Ends the watched programs that the test started.
+    ' Ends the watched programs that the test started, and waits until they are gone, so that the
+    ' next test's list of processes does not meet one that is exiting.
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each p As Process In Me.Started()
             p.Kill()
+            p.WaitForExit()
         Next
         Environment.CurrentDirectory = Home
         Directory.Delete(Folder, True)
