@@ -7,9 +7,9 @@ Imports System.IO
 Public Class Service
     Inherits System.ServiceProcess.ServiceBase
 
-    Private ExcecuteWatchdog As String = "FALSE"
-    Private ExcecuteSonda As String = "FALSE"
-    Private ExcecutePostInstall As String = "FALSE"
+    Private ExecuteKillALot As String = "FALSE"
+    Private ExecuteSonda As String = "FALSE"
+    Private ExecutePostInstall As String = "FALSE"
     Private BeginsPostInstall As String = "FALSE"
     Private BeginsKillALot As String = "TRUE"
     Private BeginsSonda As String = "TRUE"
@@ -64,7 +64,7 @@ Public Class Service
         Me.CreateBegin()
         Me.CreateRunMe()
 
-        AddHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf EventShudown
+        AddHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf EventShutdown
 
         Me.oTimer = New System.Timers.Timer(10000)
         AddHandler oTimer.Elapsed, AddressOf oTimer_Elapsed
@@ -110,11 +110,11 @@ Public Class Service
             For Each sTarea As String In oProcess
                 Me.RefreshBegins()
                 Me.ReadStatus()
-                If sTarea = "PostInstall" And ExcecutePostInstall = "FALSE" And BeginsPostInstall = "TRUE" And Not Me.ExistProcess("WMIC") And Not Me.ExistProcess("PostInstall") Then
+                If sTarea = "PostInstall" And ExecutePostInstall = "FALSE" And BeginsPostInstall = "TRUE" And Not Me.ExistProcess("WMIC") And Not Me.ExistProcess("PostInstall") Then
                     WriteLog("Inicio PostInstall")
                     Me.BeginPostInstall()
                     WriteLog("Fin PostInstall")
-                ElseIf ExcecutePostInstall = "FALSE" And BeginsPostInstall = "FALSE" Then
+                ElseIf ExecutePostInstall = "FALSE" And BeginsPostInstall = "FALSE" Then
                     If sTarea = "Sonda" And Not Me.ExistProcess("Sonda") Then
                         Me.KillProgram("Sonda.exe")
                         Me.WriteLog("Inicio sonda")
@@ -124,7 +124,7 @@ Public Class Service
                     If sTarea = "KillALot" And Not Me.ExistProcess("KillALot") Then
                         Me.KillProgram("KillALot.exe")
                         Me.WriteLog("Inicio KillALot")
-                        Me.BeginWatchDog()
+                        Me.BeginKillALot()
                         System.Threading.Thread.Sleep(5000)
                     End If
                 End If
@@ -155,10 +155,10 @@ Public Class Service
     End Sub
 
     Private Sub ReadStatus()
-        Me.ExcecutePostInstall = VARS.PostInstall.GetString("BEGINS", "EXECUTEPOSTINSTALL", "FALSE")
+        Me.ExecutePostInstall = VARS.PostInstall.GetString("BEGINS", "EXECUTEPOSTINSTALL", "FALSE")
         Me.BeginsPostInstall = VARS.PostInstall.GetString("BEGINS", "BEGINPOSTINSTALL", "FALSE")
-        Me.ExcecuteWatchdog = VARS.PostInstall.GetString("BEGINS", "EXECUTEKILLALOT", "FALSE")
-        Me.ExcecuteSonda = VARS.PostInstall.GetString("BEGINS", "EXECUTESONDA", "FALSE")
+        Me.ExecuteKillALot = VARS.PostInstall.GetString("BEGINS", "EXECUTEKILLALOT", "FALSE")
+        Me.ExecuteSonda = VARS.PostInstall.GetString("BEGINS", "EXECUTESONDA", "FALSE")
     End Sub
 
     Private Sub RefreshBegins()
@@ -185,7 +185,7 @@ Public Class Service
         End Try
     End Sub
 
-    Private Sub BeginWatchDog()
+    Private Sub BeginKillALot()
         Try
             Dim pto As New processUser
             pto.StartProcessOnActiveSession("c:\sonda\bin\KillALot.exe")
@@ -229,7 +229,7 @@ Public Class Service
         End Try
     End Sub
 
-    Private Sub EventShudown()
+    Private Sub EventShutdown()
         If BeginsPostInstall = "FALSE" Then
             VARS.PostInstall.WriteString("BEGINS", "BEGINPOSTINSTALL", "FALSE")
             VARS.PostInstall.WriteString("BEGINS", "BEGINKILLALOT", "TRUE")
@@ -262,35 +262,35 @@ Public Class Service
 
     Private Function getListProcess() As List(Of String)
         Dim oProcess As New List(Of String)
-        Dim KillalotIsRun As Boolean = True
-        Dim SondaIsRun As Boolean = True
-        Dim PostInstallIsRun As Boolean = True
+        Dim KillALotNotRunning As Boolean = True
+        Dim SondaNotRunning As Boolean = True
+        Dim PostInstallNotRunning As Boolean = True
         Try
             Dim oP As Process() = Process.GetProcesses()
             For i As Integer = 0 To oP.Length - 1
                 If oP(i) IsNot Nothing Then
                     If oP(i).ProcessName.ToString() = "KillALot" Then
-                        KillalotIsRun = False
+                        KillALotNotRunning = False
                     Else
                         If oP(i).ProcessName.Contains("Sonda") Then
-                            SondaIsRun = False
+                            SondaNotRunning = False
                         Else
                             If oP(i).ProcessName.Contains("WMIC") Then
-                                PostInstallIsRun = False
+                                PostInstallNotRunning = False
                             End If
                         End If
                     End If
                 End If
             Next
-            If KillalotIsRun Then
+            If KillALotNotRunning Then
                 oProcess.Add("KillALot")
             End If
 
-            If SondaIsRun Then
+            If SondaNotRunning Then
                 oProcess.Add("Sonda")
             End If
 
-            If PostInstallIsRun Then
+            If PostInstallNotRunning Then
                 oProcess.Add("PostInstall")
             End If
         Catch ex As Exception
@@ -394,12 +394,12 @@ Public Class Service
         End If
     End Sub
 
-    Public Sub WriteLog(ByVal Messeger As String)
+    Public Sub WriteLog(ByVal message As String)
         Try
             Dim sFecha As Date = System.DateTime.Now.TimeOfDay.ToString
             Dim nLog As New System.IO.FileStream(VARS.LogService & Me.GetStringNowDate() & ".txt", FileMode.Append, FileAccess.Write)
             Dim sEscribir As New System.IO.StreamWriter(nLog)
-            sEscribir.Write(sFecha & " - " & Messeger & vbCrLf)
+            sEscribir.Write(sFecha & " - " & message & vbCrLf)
             sEscribir.Close()
             nLog.Close()
         Catch ex As Exception

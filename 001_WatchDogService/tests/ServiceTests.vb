@@ -128,7 +128,7 @@ Public Class ServiceTests
         Me.WriteBegins("TRUE", "TRUE")
         Dim service As New Service
 
-        Me.CallPrivate(service, "EventShudown")
+        Me.CallPrivate(service, "EventShutdown")
 
         For Each key As String In {"BEGINPOSTINSTALL", "EXECUTEKILLALOT", "EXECUTESONDA", "STOPSERVICE"}
             Assert.Equal("FALSE", Ini.GetString("BEGINS", key, ""))
