@@ -91,12 +91,9 @@ Public Class Service
     End Sub
 
     Private Sub oTimer_Elapsed()
-        Dim IsPostInstall As Boolean = True
-        Dim Changes As Integer = 0
         Me.WriteNewPostInstall()
 
-        Dim oProcess As List(Of String) = Nothing
-        oProcess = Me.getListProcess()
+        Dim oProcess As List(Of String) = Me.getListProcess()
 
         StopService = VARS.PostInstall.GetString("BEGINS", "STOPSERVICE", "FALSE")
         If Interlocked.Exchange(Ticking, 1) = 1 Then Exit Sub
@@ -213,7 +210,7 @@ Public Class Service
             End Try
         Catch ex As Exception
             Me.WriteLog("Sonda: Error " & ex.ToString)
-            System.Diagnostics.EventLog.WriteEntry("WatchDogService", "Error TaskKill " & ex.Message.ToString)
+            System.Diagnostics.EventLog.WriteEntry("WatchDogService", "Error TaskKill " & ex.Message)
         End Try
     End Sub
 
@@ -225,7 +222,7 @@ Public Class Service
             Me.WriteLog("PostInstall: Execute")
         Catch ex As Exception
             Me.WriteLog("PostInstall: Error " & ex.ToString)
-            System.Diagnostics.EventLog.WriteEntry("WatchdogService", "Error WatchdogService " & ex.Message.ToString)
+            System.Diagnostics.EventLog.WriteEntry("WatchdogService", "Error WatchdogService " & ex.Message)
         End Try
     End Sub
 
@@ -269,7 +266,7 @@ Public Class Service
             Dim oP As Process() = Process.GetProcesses()
             For i As Integer = 0 To oP.Length - 1
                 If oP(i) IsNot Nothing Then
-                    If oP(i).ProcessName.ToString() = "KillALot" Then
+                    If oP(i).ProcessName = "KillALot" Then
                         KillALotNotRunning = False
                     Else
                         If oP(i).ProcessName.Contains("Sonda") Then
@@ -413,8 +410,8 @@ Public Class Service
     End Function
 
     Private Function AddZero(ByVal Number As String) As String
-        If Number.ToString.Length = 1 Then
-            Return "0" & Number.ToString
+        If Number.Length = 1 Then
+            Return "0" & Number
         Else
             Return Number
         End If

@@ -121,7 +121,6 @@ Public Class processUser
                 CloseHandle(PI.hThread)
                 If Not b Then Throw New System.ComponentModel.Win32Exception()
             End If
-        Else
         End If
     End Sub
 
