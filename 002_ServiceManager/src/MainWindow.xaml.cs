@@ -40,14 +40,14 @@ namespace ServiceManager
 
         private void btnInstall_Click(object sender, RoutedEventArgs e)
         {
-            if (!IsDeviceServerServiceExist(cServiceName))
+            if (!IsServiceExist(cServiceName))
             {
                 try
                 {
                     // InstallHelper throws when installation fails. The service list is checked
                     // again so success is only reported once the service is really registered.
                     ManagedInstallerClass.InstallHelper(new string[] { System.IO.Path.Combine(System.IO.Path.GetDirectoryName(GetAppExePath()), "WatchdogService.exe") });
-                    if(IsDeviceServerServiceExist(cServiceName))
+                    if(IsServiceExist(cServiceName))
                     {
                         MessageBox.Show("Install Watch Dog Service successful");
                     }
@@ -63,15 +63,15 @@ namespace ServiceManager
         /// <summary>
         /// This scans every installed service and returns false when none matches.
         /// </summary>
-        private bool IsDeviceServerServiceExist(string seviceName)
+        private bool IsServiceExist(string serviceName)
         {
             bool bExist = false;
-            ServiceController[] sevice = ServiceController.GetServices();
+            ServiceController[] services = ServiceController.GetServices();
 
-            foreach (ServiceController ss in sevice)
+            foreach (ServiceController ss in services)
             {
                 // Windows service names are case-insensitive, so the lookup ignores case.
-                if (ss.ServiceName.Equals(seviceName, StringComparison.CurrentCultureIgnoreCase))
+                if (ss.ServiceName.Equals(serviceName, StringComparison.CurrentCultureIgnoreCase))
                 {
                     bExist = true;
                     break;
@@ -85,7 +85,7 @@ namespace ServiceManager
             // reflect the state from an earlier tick.
             serviceController1.Refresh();
 
-            bool isInstall = IsDeviceServerServiceExist(cServiceName);
+            bool isInstall = IsServiceExist(cServiceName);
 
             btnInstall.IsEnabled = !isInstall;
             btnUninstall.IsEnabled = isInstall;
@@ -97,7 +97,7 @@ namespace ServiceManager
 
         private void btnUninstall_Click(object sender, RoutedEventArgs e)
         {
-            if (IsDeviceServerServiceExist(cServiceName))
+            if (IsServiceExist(cServiceName))
             {
                 try
                 {
@@ -105,7 +105,7 @@ namespace ServiceManager
                     // request and does not wait, so the next refresh may still show it stopping.
                     StopService();
                     ManagedInstallerClass.InstallHelper(new string[] { "/u", System.IO.Path.Combine(System.IO.Path.GetDirectoryName(GetAppExePath()), "WatchdogService.exe") });
-                    if (!IsDeviceServerServiceExist(cServiceName))
+                    if (!IsServiceExist(cServiceName))
                     {
                         MessageBox.Show("Uninstall Watch Dog Service successful");
                     }
@@ -120,7 +120,7 @@ namespace ServiceManager
 
         private void btnStart_Click(object sender, RoutedEventArgs e)
         {
-            if (IsDeviceServerServiceExist(cServiceName))
+            if (IsServiceExist(cServiceName))
             {
                 if (serviceController1.Status == ServiceControllerStatus.Stopped)
                 {
@@ -153,7 +153,7 @@ namespace ServiceManager
         }
         private void StopService()
         {
-            if (IsDeviceServerServiceExist(cServiceName))
+            if (IsServiceExist(cServiceName))
             {
                 if (serviceController1.Status == ServiceControllerStatus.Running)
                 {
